@@ -27,7 +27,7 @@ start() {
   $aspg "$pgbin/initdb" -A trust -U "$pguser" -D "$pg/data" > "$pg/initdb.log"
   $aspg "$pgbin/pg_ctl" -D "$pg/data" -l "$pg/server.log" -w -o "-c listen_addresses=127.0.0.1 -c port=$pgport -k $pg" start > /dev/null
   psql -q -X -h 127.0.0.1 -p "$pgport" -U "$pguser" -d postgres -c 'CREATE DATABASE aws'
-  $STATION_PSQL -f "$top/db/schema.sql"
+  $STATION_PSQL -f "$top/db/schema.sql" > /dev/null
   dotnet build -nologo -v q -c Release "$top/stubs/SqlServer" -o "$run/sqlserver" > "$run/sqlserver.build.log"
   nohup dotnet "$run/sqlserver/SqlServer.dll" "$port" "Host=127.0.0.1;Port=$pgport;Username=$pguser;Database=aws" > "$run/sqlserver.log" 2>&1 &
   echo $! > "$run/sqlserver.pid"

@@ -64,7 +64,7 @@ Public Module Station
                                     Next
                                 End Sub
         closer.Start()
-        form.Tag = closer
+        AddHandler form.FormClosed, Sub() closer.Dispose()
         form.Show()
         boxes = shown
         Return form
