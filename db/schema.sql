@@ -213,3 +213,53 @@ CREATE EXTENSION dblink;
 CREATE FUNCTION Sherink_DB() RETURNS void LANGUAGE sql AS $$
     SELECT dblink_exec(format('host=127.0.0.1 port=%s dbname=%s user=%s', current_setting('port'), current_database(), current_user),
         'VACUUM FULL') $$;
+
+-- Users and groups
+CREATE FUNCTION LoginCheck(UserName text, Password text) RETURNS SETOF text LANGUAGE sql AS
+    $$ SELECT UserName FROM tblUser WHERE UserName = $1 AND UserPassword = $2 LIMIT 1 $$;
+CREATE FUNCTION usp_ISUserExist(GroupID int, UserName text) RETURNS SETOF tblUser LANGUAGE sql AS
+    $$ SELECT * FROM tblUser WHERE FK_GroupID = $1 AND UserName = $2 $$;
+CREATE FUNCTION Usp_tblUser_Insert(UserName text, UserPassword text, UserEmail text, UserMobile text, UserTel text,
+    UserIP text, Userport text, GroupID int) RETURNS int LANGUAGE sql AS $$
+    INSERT INTO tblUser (UserName, UserPassword, UserEmail, UserMobile, UserTel, UserIP, Userport, FK_GroupID)
+    VALUES ($1, $2, $3, $4, $5, $6, $7, $8) RETURNING UserID $$;
+CREATE FUNCTION usp_tbluser_Update(UserName text, UserPassword text, UserEmail text, UserMobile text, UserTel text,
+    UserIP text, Userport text, UserID int) RETURNS void LANGUAGE sql AS $$
+    UPDATE tblUser SET UserName = $1, UserPassword = $2, UserEmail = $3, UserMobile = $4, UserTel = $5, UserIP = $6,
+        Userport = $7 WHERE UserID = $8 $$;
+CREATE FUNCTION usp_IsGroupExist(GroupName text) RETURNS SETOF tblGroup LANGUAGE sql AS
+    $$ SELECT * FROM tblGroup WHERE GroupName = $1 $$;
+CREATE FUNCTION usp_tblGroupInsert(GroupName text, GroupWelcomeMessage text, GroupRights text) RETURNS int LANGUAGE sql AS
+    $$ INSERT INTO tblGroup (GroupName, GroupWelcomeMessage, GroupRights) VALUES ($1, $2, $3) RETURNING GroupID $$;
+CREATE FUNCTION usp_tblGroup_Update(GroupName text, GroupWelcomeMessage text, GroupRights text, GroupID int) RETURNS void LANGUAGE sql AS
+    $$ UPDATE tblGroup SET GroupName = $1, GroupWelcomeMessage = $2, GroupRights = $3 WHERE GroupID = $4 $$;
+CREATE FUNCTION usp_GetInfoGroupByGroupID(GroupID int) RETURNS SETOF tblGroup LANGUAGE sql AS
+    $$ SELECT * FROM tblGroup WHERE GroupID = $1 $$;
+CREATE FUNCTION usp_GetInfoUserByGroupID(FK_GroupID int) RETURNS SETOF tblUser LANGUAGE sql AS
+    $$ SELECT * FROM tblUser WHERE FK_GroupID = $1 ORDER BY UserID $$;
+CREATE FUNCTION usp_GetInfoUserByGroupIDAndUserName(FK_GroupID int, UserName text) RETURNS SETOF tblUser LANGUAGE sql AS
+    $$ SELECT * FROM tblUser WHERE FK_GroupID = $1 AND UserName = $2 $$;
+CREATE VIEW UserAndGroup AS
+    SELECT u.*, g.GroupName, g.GroupWelcomeMessage, g.GroupRights FROM tblUser u JOIN tblGroup g ON g.GroupID = u.FK_GroupID;
+CREATE FUNCTION usp_GetUserAndGroup() RETURNS SETOF UserAndGroup LANGUAGE sql AS 'SELECT * FROM UserAndGroup ORDER BY UserID';
+
+-- Stations
+CREATE FUNCTION usp_GetStationWMOCodeForDailyGenerateService() RETURNS TABLE (WMOCode text) LANGUAGE sql AS
+    $$ SELECT WMOCode FROM tblStation WHERE DailyGenerateService ORDER BY WMOCode $$;
+CREATE FUNCTION usp_GetStationInfo_Load() RETURNS SETOF tblStation LANGUAGE sql AS 'SELECT * FROM tblStation ORDER BY WMOCode';
+
+-- First and last dates
+CREATE FUNCTION usp_tblDaily_GetlastDateThatIsComplete(WMOCode text) RETURNS timestamp LANGUAGE sql AS
+    $$ SELECT max(DateTimeMilady) FROM tblDaily WHERE WMOCode = $1 AND ISComplete $$;
+CREATE FUNCTION usp_tblSampling_GetFirstTime(WMOCode text) RETURNS timestamp LANGUAGE sql AS
+    $$ SELECT min(SampleDateTime) FROM station_samples(false, $1, '-infinity', 'infinity') $$;
+CREATE FUNCTION usp_tblFRC_GetFirstTime(WMOCode text) RETURNS timestamp LANGUAGE sql AS
+    $$ SELECT min(SampleDateTime) FROM station_samples(true, $1, '-infinity', 'infinity') $$;
+
+-- SUNSHINE1's readings: the Radiation and Diffused samples in the window, paired by sample time.
+CREATE FUNCTION usp_tblSampling_Radiation_Diffuse(WMOCode text, StartDateTime timestamp, EndDateTime timestamp)
+RETURNS TABLE (SampleDateTime timestamp, Radiation float8, Diffused float8) LANGUAGE sql AS $$
+    SELECT SampleDateTime, r.Value, d.Value
+    FROM (SELECT * FROM station_samples(false, $1, $2, $3) WHERE SensorName = 'Radiation') r
+    FULL JOIN (SELECT * FROM station_samples(false, $1, $2, $3) WHERE SensorName = 'Diffused') d USING (SampleDateTime)
+    ORDER BY SampleDateTime $$;
