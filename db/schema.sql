@@ -128,14 +128,14 @@ RETURNS TABLE (windSpeed float8, windDirection float8) LANGUAGE sql AS 'SELECT *
 CREATE FUNCTION usp_tblFRC_WindPreviling(WMOCode text, FRCDateTime timestamp)
 RETURNS TABLE (windSpeed float8, windDirection float8) LANGUAGE sql AS 'SELECT * FROM wind_prevailing(true, $1, $2)';
 
--- The day's highest speed, and the direction sampled at that time.
+-- The day's highest speed, and the direction sampled at that time; a row only for what the day holds.
 CREATE FUNCTION wind_speed_max(frc boolean, station text, day timestamp)
 RETURNS TABLE (SensorAliasName text, Value float8) LANGUAGE sql AS $$
     WITH top AS (SELECT SampleDateTime, Value FROM day_samples(frc, station, day, 'Wind Speed')
                  ORDER BY Value DESC NULLS LAST, SampleDateTime LIMIT 1)
-    SELECT 'Wind Speed', (SELECT Value FROM top)
+    SELECT 'Wind Speed', Value FROM top
     UNION ALL
-    SELECT 'Wind Direction', (SELECT d.Value FROM day_samples(frc, station, day, 'Wind Direction') d JOIN top USING (SampleDateTime)) $$;
+    SELECT 'Wind Direction', d.Value FROM day_samples(frc, station, day, 'Wind Direction') d JOIN top USING (SampleDateTime) $$;
 CREATE FUNCTION usp_tblSampling_WindSpeedMax(WMOCode text, DateTime timestamp)
 RETURNS TABLE (SensorAliasName text, Value float8) LANGUAGE sql AS 'SELECT * FROM wind_speed_max(false, $1, $2)';
 CREATE FUNCTION usp_tblFRC_WindSpeedMax(WMOCode text, DateTime timestamp)

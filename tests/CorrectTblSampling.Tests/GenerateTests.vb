@@ -83,17 +83,24 @@ Public Class GenerateTests
 
     <Fact>
     Public Sub WithGenerateFromSamplingFalseTheDayComesFromTblFRC()
-        Reset("Air Temperature")
+        Reset("Air Temperature", "Wind Speed", "Wind Direction")
         ThreeSamples("Air Temperature", Day1, 10, "tblFRC")
         ThreeSamples("Air Temperature", Day1, 50)
+        ' Day1's wind is in tblFRC alone, Day2's in tblSampling alone.
+        ThreeSamples("Wind Speed", Day1, 4, "tblFRC")
+        ThreeSamples("Wind Direction", Day1, 200, "tblFRC")
+        ThreeSamples("Wind Speed", Day2, 7)
+        ThreeSamples("Wind Direction", Day2, 300)
         Dim settings As Global.CorrectTblSampling.My.MySettings = Global.CorrectTblSampling.My.MySettings.Default
         settings("GenerateFromSampling") = False
         Try
-            Generate(Day1, Day1)
+            Generate(Day1, Day2)
         Finally
             settings("GenerateFromSampling") = True
         End Try
         Assert.Equal("10 12 11", Daily("AirTemperatureMin, AirTemperatureMax, AirTemperatureAvg", Day1))
+        Assert.Equal("6 202", Daily("WSMax, WDMax", Day1))
+        Assert.Equal("9 302", Daily("WSMax, WDMax", Day2))
     End Sub
 
     <Fact>
