@@ -46,6 +46,7 @@ Public Class clsDataBase
             Catch ex As Exception
 
             End Try
+            TCon.Close()
 
             ' A missing row makes the scalar Nothing, and VB's = treats Nothing as equal to "". A
             ' failed match therefore returns False.
@@ -112,8 +113,8 @@ Public Class clsDataBase
         TCmd.Parameters.AddWithValue("@UserIP", tblUser.Rows(0).Item("UserIP"))
         TCmd.Parameters.AddWithValue("@Userport", tblUser.Rows(0).Item("Userport"))
         TCmd.Parameters.AddWithValue("@GroupID", tblUser.Rows(0).Item("FK_GroupID"))
-        Return CLng(TCmd.ExecuteScalar)
-
+        InsertIntotblUser = CLng(TCmd.ExecuteScalar)
+        TCon.Close()
     End Function
 
     Public Sub UpdateIntotblUser(ByVal tblUser As DataTable)
@@ -270,6 +271,7 @@ Public Class clsDataBase
         TCmd.Parameters.AddWithValue("@UserName", UserName)
         TDA.Fill(DS, "tbluser")
         tblUser = DS.Tables("tbluser")
+        Return tblUser.Rows.Count > 0
     End Function
 
     ''' <summary>
@@ -311,9 +313,8 @@ Public Class clsDataBase
             Dim reg As Microsoft.Win32.RegistryKey
             reg = Microsoft.Win32.Registry.LocalMachine
             Dim key As Microsoft.Win32.RegistryKey
-            ' True requests write access even though only a read follows. An account without write
-            ' rights to the key gets "" back.
-            key = reg.OpenSubKey(KeyAddress, True)
+            ' The key is opened read-only, so an account without write rights to it can still read.
+            key = reg.OpenSubKey(KeyAddress)
             Dim Data As Object = key.GetValue(DataName)
             key.Close()
             reg.Close()
@@ -336,6 +337,7 @@ Public Class clsDataBase
         Try
             TCon.Open()
             Status = True
+            TCon.Close()
         Catch ex As Exception
 
         End Try
@@ -402,6 +404,7 @@ Public Class clsDataBase
             TDA.Fill(DS, "usp_tblsampling_Radiation")
             tblSensors = DS.Tables("usp_tblsampling_Radiation")
         Catch ex As Exception
+            WriteSLogs("usp_tblsampling_Radiation" & ex.Message)
         End Try
 
     End Function
@@ -436,6 +439,7 @@ Public Class clsDataBase
             dt = CDate("2000/01/01 00:00")
             WriteSLogs("GetlastDateThatIsCompleteIntblDaily" & ex.Message)
         End Try
+        Con.Close()
 
     End Sub
     Public Function IsDateExist(ByVal dt As String, ByVal WmoCode As String) As Boolean
@@ -466,6 +470,7 @@ Public Class clsDataBase
             IsDateExist = False
             WriteSLogs("GetlastDateThatIsCompleteIntblDaily" & ex.Message)
         End Try
+        Con.Close()
         WriteSLogs("IsDateExist" & IsDateExist)
     End Function
     ''' <summary>
@@ -541,6 +546,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("InsertINtotblDaily" & ex.Message)
         End Try
+        Con.Close()
     End Sub
 
     ''' <summary>
@@ -605,6 +611,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDaily" & ex.Message)
         End Try
+        Con.Close()
     End Sub
     ''' <summary>
     ''' Updates only the surface temperature columns of the row matched by WMOCode and
@@ -629,6 +636,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateSurface" & ex.Message)
         End Try
+        Con.Close()
     End Sub
     Public Sub Update_tblDailyUpdateRain(ByVal tblInsert As DataTable)
         Dim Con As New SqlConnection
@@ -648,6 +656,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateRain" & ex.Message)
         End Try
+        Con.Close()
     End Sub
 
     Public Sub Update_tblDailyUpdateEvaporation(ByVal tblInsert As DataTable)
@@ -668,6 +677,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateEvaporation" & ex.Message)
         End Try
+        Con.Close()
     End Sub
     Public Sub Update_tblDailyUpdateSunShine(ByVal tblInsert As DataTable)
         Dim Con As New SqlConnection
@@ -689,6 +699,7 @@ Public Class clsDataBase
             ' under that label.
             WriteSLogs("Update_tblDailyUpdateEvaporation" & ex.Message)
         End Try
+        Con.Close()
     End Sub
 
     Public Sub GetRainSum(ByRef RainSum As Single, ByVal dt As Date, ByVal Wmocode As String)
@@ -722,6 +733,7 @@ Public Class clsDataBase
             RainSum = 99999
             WriteSLogs("GetRainSum" & ex.Message)
         End Try
+        Con.Close()
     End Sub
 
     ''' <summary>
@@ -754,6 +766,7 @@ Public Class clsDataBase
 
             TDA.Fill(DS, "tblSensorValue")
             tblSensorValue = DS.Tables("tblSensorValue")
+            con.Close()
         Catch ex As Exception
             WriteSLogs("GetDailyAggregateparameter" & ex.Message)
         End Try
@@ -778,6 +791,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("DeletfromtblDaily " & ex.Message)
         End Try
+        TCon.Close()
     End Sub
 
     Public Sub GetFirstdataTimeInsampling(ByRef dt As Date, ByVal WmoCode As String)
@@ -826,6 +840,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("deletfromtblFrc " & ex.Message)
         End Try
+        TCon.Close()
     End Sub
 
     Public Sub Sherink_DB()
@@ -843,6 +858,7 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Sherink_DB " & ex.Message)
         End Try
+        TCon.Close()
     End Sub
     Public Sub GetFirtdataTimeInDatabase(ByRef dt As Date, ByVal WmoCode As String)
         Dim Con As New SqlConnection
@@ -933,6 +949,7 @@ Public Class clsDataBase
             SunShine = 99999
             WriteSLogs("GetSunShine" & ex.Message)
         End Try
+        Con.Close()
 
 
     End Sub
@@ -984,8 +1001,8 @@ Public Class clsDataBase
                 Try
 
 
-                    Dim Tm As Double = (360 / 365) * (DayOfYear - 81)
-                    Dim phi As Double = 23.45 * Math.Sin(Tm)
+                    Dim Tm As Double = (360 / 365) * (DayOfYear - 81) * Math.PI / 180
+                    Dim phi As Double = 23.45 * Math.Sin(Tm) * Math.PI / 180
                     ' Minutes since midnight on the local clock. For example, 14:30 gives 870, and
                     ' t becomes 14.5 plus GMT.
                     Dim UTrue As Double = Now.Hour * 60 + Now.Minute
@@ -999,8 +1016,8 @@ Public Class clsDataBase
                     Dim difCoord As Double = 4 * (Lsm - Longitude) + Etime
                     Dim Ts As Double = t + difCoord / 60
 
-                    Dim W As Double = 15 * (Ts - 12)
-                    Dim Cosθz As Double = Math.Sin(Math.Sin(phi) * Math.Sin(Latitude) + Math.Cos(phi) * Math.Cos(Latitude) * Math.Cos(W))
+                    Dim W As Double = 15 * (Ts - 12) * Math.PI / 180
+                    Dim Cosθz As Double = Math.Sin(phi) * Math.Sin(Latitude * Math.PI / 180) + Math.Cos(phi) * Math.Cos(Latitude * Math.PI / 180) * Math.Cos(W)
                     Dim K As Double = Math.Round((Radiation - Diffused) / Cosθz, 2)
 
 
@@ -1132,6 +1149,7 @@ Public Class clsDataBase
             Min = 99999
             WriteSLogs("GetMintemp" & ex.Message)
         End Try
+        Con.Close()
 
 
     End Sub
@@ -1174,6 +1192,7 @@ Public Class clsDataBase
             max = 99999
             WriteSLogs("GetMaxtemp" & ex.Message)
         End Try
+        Con.Close()
     End Sub
     Public Sub GetEvaporation(ByRef Evaporation As Single, ByVal dt As String, ByVal WmoCode As String)
 
@@ -1221,6 +1240,7 @@ Public Class clsDataBase
             Catch ex As Exception
                 Evaporation = 99999
             End Try
+            Con.Close()
         Else
 
             WriteSLogs("Calculate evaporation start :")
@@ -1351,6 +1371,7 @@ Public Class clsDataBase
             WriteSLogs("GetWindPrevelling  error" & ex.Message)
 
         End Try
+        Con.Close()
     End Sub
     Public Sub GetWindspeedMaxAndDirection(ByRef WindSpeed As Single, ByRef WindDirection As Single, ByVal dt As Date, ByVal wmocode As String)
         Dim Con As New SqlConnection
@@ -1510,7 +1531,8 @@ Public Class clsDataBase
 
         Catch ex As Exception
             WriteSLogs("GetWindspeedMaxAndDirection  error" & ex.Message)
-
+        Finally
+            Con.Close()
         End Try
     End Sub
 
@@ -1545,6 +1567,7 @@ Public Class clsDataBase
 
             TDA.Fill(DS, "tblSensorValue")
             tblValues = DS.Tables("tblSensorValue")
+            Con.Close()
             WriteSLogs("tblValues Rows Count:" & tblValues.Rows.Count - 1)
             WriteSLogs("SampleDateTime:" & dt)
             WriteSLogs("wmocode:" & wmocode)

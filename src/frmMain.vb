@@ -91,14 +91,13 @@ Public Class frmMain
 
     End Sub
     ''' <summary>
-    ''' Reads a value under HKEY_LOCAL_MACHINE. The key is opened for writing, so the process needs
-    ''' write access to it. Any failure, including a missing key, returns an empty string; a missing
-    ''' value under an existing key returns Nothing.
+    ''' Reads a value under HKEY_LOCAL_MACHINE. The key is opened read-only. Any failure, including
+    ''' a missing key, returns an empty string; a missing value under an existing key returns Nothing.
     ''' </summary>
     Public Function GetRegKey(ByVal KeyAddress As String, ByVal DataName As String)
         Try
             Dim myKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
-            Dim sysKey As Microsoft.Win32.RegistryKey = myKey.OpenSubKey(KeyAddress, True)
+            Dim sysKey As Microsoft.Win32.RegistryKey = myKey.OpenSubKey(KeyAddress)
             GetRegKey = sysKey.GetValue(DataName)
             sysKey.Close()
             myKey.Close()
@@ -798,10 +797,10 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            ' Busy-waits while the status reads Running. A service that is not found makes this
-            ' line throw, and the catch moves on to the next service.
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            ' Waits, refreshing the status, while the service is running or stopping. A service that
+            ' is not found makes this line throw, and the catch moves on to the next service.
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 
@@ -814,8 +813,8 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 
@@ -828,8 +827,8 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 
@@ -842,8 +841,8 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 
@@ -856,8 +855,8 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 
@@ -870,8 +869,8 @@ Public Class frmMain
                     Sender.Refresh()
                 End If
             End If
-            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running)
-
+            While (Sender.Status = ServiceProcess.ServiceControllerStatus.Running Or Sender.Status = ServiceProcess.ServiceControllerStatus.StopPending)
+                Sender.Refresh()
             End While
         Catch ex As Exception
 

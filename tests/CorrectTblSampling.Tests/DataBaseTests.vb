@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 Public Class DataBaseTests
     Private ReadOnly db As New clsDataBase("")
 
@@ -39,7 +37,8 @@ Public Class DataBaseTests
         Assert.True(db.Login("ali", "changed"))
         db.GetInfoUserByGroupID(groupId, found)
         Assert.Equal("ali", found.Rows.Cast(Of DataRow).Single()("UserName"))
-        db.GetInfoUserByGroupIDAndUserName(groupId, "ali", found)
+        Assert.False(db.GetInfoUserByGroupIDAndUserName(groupId, "nobody", found))
+        Assert.True(db.GetInfoUserByGroupIDAndUserName(groupId, "ali", found))
         Assert.Equal("ali@example.org", found.Rows(0)("UserEmail"))
         Assert.Equal(0, db.GetUserAndGroup(found))
         Assert.Equal("Observers", found.Rows.Cast(Of DataRow).Single()("GroupName"))
@@ -96,14 +95,19 @@ Public Class DataBaseTests
         Sample("Radiation", Date.Today.AddSeconds(4), 1000000)
         ' cmbloggerlogs is 60 seconds.
         Assert.Equal(Math.Round(60 / 3600, 3), db.SUNSHINE1(WMO))
+
+        ' At the pole the sun's height is the declination all day: rows of 121 and 119 times its sine
+        ' fall either side of 120. On the equinox day the sine is 0, and so are both rows.
+        Reset("Radiation", "Diffused")
+        Sql("UPDATE tblStation SET GPSLatitude = 90")
+        Dim sine As Double = Math.Sin(23.45 * Math.Sin(360 / 365 * (Date.Today.DayOfYear - 81) * Math.PI / 180) * Math.PI / 180)
+        For Each times As Double In {121, 119}
+            Sample("Radiation", Date.Today.AddSeconds(times), times * sine)
+            Sample("Diffused", Date.Today.AddSeconds(times), 0)
+        Next
+        Assert.Equal(Math.Round(If(sine = 0, 0, 60) / 3600, 3), db.SUNSHINE1(WMO))
         Sql("TRUNCATE tblStation CASCADE")
         Assert.Equal("-", db.SUNSHINE1(WMO))
-    End Sub
-
-    Private Shared Sub SetConnection(value As Object)
-        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(clsDataBase.regAdd, True)
-            key.SetValue("ICSDBConnectionString", value)
-        End Using
     End Sub
 
     <Fact>

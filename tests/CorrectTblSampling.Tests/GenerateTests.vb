@@ -63,9 +63,16 @@ Public Class GenerateTests
         ThreeSamples("Air Temperature", Day1, 10)
         ThreeSamples("Rain", Day1, 1)
         ThreeSamples("Sunshine", Day1, 29)
-        Generate(Day1, Day1)
-        Sql("UPDATE tblSampling SET Value = Value + 5; DELETE FROM tblSampling WHERE SensorID = 3")
-        Generate(Day1, Day1)
+        ' A small pool: each connection that a day's queries leave open takes one of its ten.
+        Dim connection As String = New clsDataBase("").GetRegKey(clsDataBase.regAdd, "ICSDBConnectionString")
+        SetConnection(connection & ";Max Pool Size=10;Connect Timeout=2")
+        Try
+            Generate(Day1, Day1)
+            Sql("UPDATE tblSampling SET Value = Value + 5; DELETE FROM tblSampling WHERE SensorID = 3")
+            Generate(Day1, Day1)
+        Finally
+            SetConnection(connection)
+        End Try
         Assert.Equal("1", Sql("SELECT count(*) FROM tblDaily"))
         ' Rain has a new real value; sunshine has none now, so its earlier value stays.
         Assert.Equal("15 17 21 1.5", Daily("AirTemperatureMin, AirTemperatureMax, RainSum, SunShine", Day1))

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Diagnostics
+Imports Microsoft.Win32
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -38,6 +39,13 @@ Public Module Station
     Public Sub Sample(name As String, moment As DateTime, value As Double, Optional table As String = "tblSampling")
         Sql("INSERT INTO " & table & " SELECT id, '" & moment.ToString("yyyy-MM-dd HH:mm:ss") & "', " &
             value.ToString(Globalization.CultureInfo.InvariantCulture) & " FROM tbljoinSensorType_loggerModule WHERE SensorAliasName = '" & name & "';")
+    End Sub
+
+    ''' <summary>Sets the program's connection string in the registry.</summary>
+    Public Sub SetConnection(value As Object)
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(clsDataBase.regAdd, True)
+            key.SetValue("ICSDBConnectionString", value)
+        End Using
     End Sub
 
     ''' <summary>The lines that the program logged today under a tag.</summary>
