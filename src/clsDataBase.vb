@@ -779,7 +779,6 @@ Public Class clsDataBase
 
         Dim Com As New SqlCommand
         Dim TCon As New SqlConnection
-        Dim TDA As New SqlDataAdapter
         TCon.ConnectionString = GetRegKey(regAdd, "ICSDBConnectionString")
         Com.Connection = TCon
         Com.CommandType = CommandType.StoredProcedure
@@ -828,7 +827,6 @@ Public Class clsDataBase
     Public Sub deletfromtblFrc()
         Dim Com As New SqlCommand
         Dim TCon As New SqlConnection
-        Dim TDA As New SqlDataAdapter
         TCon.ConnectionString = GetRegKey(regAdd, "ICSDBConnectionString")
         Com.Connection = TCon
         Com.CommandType = CommandType.StoredProcedure
@@ -846,7 +844,6 @@ Public Class clsDataBase
     Public Sub Sherink_DB()
         Dim Com As New SqlCommand
         Dim TCon As New SqlConnection
-        Dim TDA As New SqlDataAdapter
         TCon.ConnectionString = GetRegKey(regAdd, "ICSDBConnectionString")
         Com.Connection = TCon
         Com.CommandType = CommandType.StoredProcedure
@@ -1025,8 +1022,6 @@ Public Class clsDataBase
                     ' changing Total.
                     If K > 120 Then
                         Total = Total + LoggerLog
-                    ElseIf K <= 120 Then
-                        Total = Total
                     End If
 
 
@@ -1577,7 +1572,6 @@ Public Class clsDataBase
         End Try
     End Sub
     Public Sub WriteDBLogs(ByVal log As String)
-        Dim FileName As String = Format(Date.Now, "yyyyMMdd")
         Try
             ' Files are named by month and day only, so the same day in different years appends to
             ' one file. Each line carries the full timestamp. The log folder must already exist,
