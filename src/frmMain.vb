@@ -125,8 +125,7 @@ Public Class frmMain
         WriteLogs("getRadiation start", Wmocode)
         ' The window ends at 18:00 on the day of dt and starts 24 hours earlier, so day D covers
         ' D-1 18:00 up to D 18:00.
-        Dim dt2 As String = Format(dt, "yyyy/MM/dd  " & 18 & ":00:00")
-        Dim dtend As DateTime = CDate(dt2)
+        Dim dtend As DateTime = CDate(Format(dt, "yyyy/MM/dd  18:00:00"))
         Dim dtStart As DateTime = dtend.AddHours(-24)
         Try
             WriteLogs("dtend  " & dtend.ToString, Wmocode)
@@ -154,7 +153,7 @@ Public Class frmMain
                         End Try
                     Next
                     Dim sumRadiatoin As Double = 0
-                    Dim minDiffrent As Long = 0
+                    Dim secondsBetween As Long = 0
                     ' With a single sample the function result is never assigned, so it returns 0
                     ' rather than 99999.
                     If dtf.Length <= 1 Then
@@ -167,8 +166,8 @@ Public Class frmMain
                                 ' seconds times value. Example: two samples 60 s apart with the
                                 ' later one at 500 add 30000, which becomes 3 after the division
                                 ' by 10000.
-                                minDiffrent = DateDiff(DateInterval.Second, dtf(Index), dtf(Index + 1))
-                                sumRadiatoin = sumRadiatoin + (minDiffrent * value(Index + 1))
+                                secondsBetween = DateDiff(DateInterval.Second, dtf(Index), dtf(Index + 1))
+                                sumRadiatoin = sumRadiatoin + (secondsBetween * value(Index + 1))
                             Next
                         Catch ex As Exception
 
@@ -651,9 +650,6 @@ Public Class frmMain
                 Catch ex As Exception
                     ' A failed write is logged and the loop still moves on to the next day.
                     WriteLogs(ex.Message, WMOCode)
-                Finally
-
-
                 End Try
                 ' The next day starts from the adjusted dt, so it carries 23:59 or the current
                 ' time; the date-only comparison above ignores that time.
