@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Diagnostics
 Imports Microsoft.Win32
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
